@@ -337,7 +337,7 @@ Partial Friend Class FirmwareUpdateForm
             Dim lock_timeout, client_id As Short
             lock_timeout = 0
             client_id = 0
-            ErrorCode = VXI11lib.create_link(instName, lock_timeout, client_id, 0, LinknumI)
+            ErrorCode = VXI11lib.create_link(inst, lock_timeout, client_id, 0, LinknumI)
             If ErrorCode <> 0 Then
                 txtError.Text = "Create link to inst0 error" & Str(ErrorCode) & " - Retry"
                 txtError.Visible = True
@@ -557,7 +557,7 @@ Partial Friend Class FirmwareUpdateForm
         Dim hwnd2 As Object
 		
 		hwnd = Handle.ToInt32
-		helpint = HtmlHelp(hwnd, "VXI-11update_help.chm", hwnd2, 0)
+		helpint = HtmlHelp(hwnd, "VXI-11_AUpdate_Help.chm", hwnd2, 0)
 	End Sub
 	
 	''' <summary>
@@ -996,7 +996,7 @@ Partial Friend Class FirmwareUpdateForm
             'Create link to inst0
             lock_timeout = 0
             client_id = 0
-            ErrorCode = VXI11lib.create_link(instName, lock_timeout, client_id, 0, LinknumI)
+            ErrorCode = VXI11lib.create_link(inst, lock_timeout, client_id, 0, LinknumI)
             If ErrorCode <> 0 Then
                 txtError.Text = "Create link to inst0 error" & Str(ErrorCode) & " - Retry"
                 txtError.Visible = True
