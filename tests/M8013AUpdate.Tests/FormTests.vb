@@ -49,9 +49,7 @@ Public Class FormTests
     End Sub
 
     <Fact> Public Sub LinkReadsTheShippedUnitAndAsksForTheUpdate()
-        Dim form As FirmwareUpdateForm = Start()
-        form.cmdFindSrvrs.PerformClick()
-        form.cmdLink.PerformClick()
+        Dim form As FirmwareUpdateForm = Linked()
         Assert.Equal("Current firmware dated  170502 needs updating.", form.txtResults.Lines(0))
         Assert.True(form.cmdLdFlash.Enabled)
         Assert.Equal({"Bench 3 calibrator", "Mac Address = 00:0B:3C:12:34:67"}, form.txtSvrResp.Lines)
@@ -68,18 +66,14 @@ Public Class FormTests
     <InlineData("ICS SyviRa,8013,1234567,01.12,01.03,Ver 18.06.18", "Current firmware dated  180618 is the same as the new revision date.", True)>
     <InlineData("ICS SyviRa,8013,1234567,01.12,01.03,Ver 19.01.05", "Current firmware is newer than this revision date.", False)>
     Public Sub LinkEndsAsTheCodeSaysOnAUnitItNeedNotOrMayNotUpdate(ByVal idn As String, ByVal said As String, ByVal flash As Boolean)
-        Dim form As FirmwareUpdateForm = Start({Unit(idn)})
-        form.cmdFindSrvrs.PerformClick()
-        form.cmdLink.PerformClick()
+        Dim form As FirmwareUpdateForm = Linked({Unit(idn)})
         Assert.Contains(said, form.txtResults.Lines)
         Assert.Equal(flash, form.cmdLdFlash.Enabled)
         form.Dispose()
     End Sub
 
     <Fact> Public Sub PrgmFlashUpdatesTheUnitAndVerifiesIt()
-        Dim form As FirmwareUpdateForm = Start()
-        form.cmdFindSrvrs.PerformClick()
-        form.cmdLink.PerformClick()
+        Dim form As FirmwareUpdateForm = Linked()
         Answer("OK", "Yes")
         form.cmdLdFlash.PerformClick()
         Assert.Equal({"The unit has been reprogrammed and ", "the IDN string has been updated and verified.", "You may now exit this program."}, form.txtResults.Lines)
@@ -94,9 +88,7 @@ Public Class FormTests
     End Sub
 
     <Fact> Public Sub PrgmFlashStopsOnCancelOrAMissingImage()
-        Dim form As FirmwareUpdateForm = Start()
-        form.cmdFindSrvrs.PerformClick()
-        form.cmdLink.PerformClick()
+        Dim form As FirmwareUpdateForm = Linked()
         Answer("Cancel")
         form.cmdLdFlash.PerformClick()
         Assert.Empty(VXI11lib.Units(0).Flash)
@@ -114,9 +106,7 @@ Public Class FormTests
     End Sub
 
     <Fact> Public Sub ExitRelocksTheUnitSavesAndDropsTheLinks()
-        Dim form As FirmwareUpdateForm = Start()
-        form.cmdFindSrvrs.PerformClick()
-        form.cmdLink.PerformClick()
+        Dim form As FirmwareUpdateForm = Linked()
         Call VXI11lib.commit_config() 'the unit keeps the unlock, as a reboot during the update makes it
         Assert.False(VXI11lib.Units(0).Kept.Locked)
         ' With a udlink open the handler stops at LinkDisplay, an Object that nothing sets, short of
@@ -129,9 +119,7 @@ Public Class FormTests
     End Sub
 
     <Fact> Public Sub SetDefRestoresTheListedSettingsAndExitOnlyWarns()
-        Dim form As FirmwareUpdateForm = Start()
-        form.cmdFindSrvrs.PerformClick()
-        form.cmdLink.PerformClick()
+        Dim form As FirmwareUpdateForm = Linked()
         Assert.False(VXI11lib.Units(0).Current.Locked)
         form.SetDef()
         Assert.Equal("Device sucesfuly reset to factory settings", form.txtResults.Text)
@@ -143,9 +131,7 @@ Public Class FormTests
     End Sub
 
     <Fact> Public Sub KeepAliveQueriesTheOpenLinkWhenNothingWasSent()
-        Dim form As FirmwareUpdateForm = Start()
-        form.cmdFindSrvrs.PerformClick()
-        form.cmdLink.PerformClick()
+        Dim form As FirmwareUpdateForm = Linked()
         form.MsgSentFlg = 0
         form.ErrorCode = -1
         Raise(form.Timer2, "OnTick")

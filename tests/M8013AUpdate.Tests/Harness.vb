@@ -23,8 +23,17 @@ Friend Module Harness
         Return form
     End Function
 
-    Friend Function Unit(ByVal idn As String, Optional ByVal calIdn As String = "Bench 3 calibrator") As String
-        Return "192.168.0.254|inst0|" & idn & "|" & calIdn & "|00:0B:3C:12:34:67|1"
+    ' Started, then Find Server and Select and Create Link pressed.
+    Friend Function Linked(Optional ByVal units() As String = Nothing) As FirmwareUpdateForm
+        Dim form As FirmwareUpdateForm = Start(units)
+        form.cmdFindSrvrs.PerformClick()
+        form.cmdLink.PerformClick()
+        Return form
+    End Function
+
+    ' A units file line: the shipped unit with another IDN.
+    Friend Function Unit(ByVal idn As String) As String
+        Return "192.168.0.254|inst0|" & idn & "|Bench 3 calibrator|00:0B:3C:12:34:67|1"
     End Function
 
     ' Queues the buttons to press on the next message boxes, in order.
