@@ -53,7 +53,7 @@ Partial Friend Class FirmwareUpdateForm
         ' the next name into the same buffer.
         ACount = VXI11lib.findVXIserver(0, server)
 		If ACount = -1 Then 'Find Server error if unsuccesful
-			txtError.Text = "Find Server Error" & Str(ErrorCode) & " - Retry"
+			txtError.Text = "Find Server Error" & Str(ACount) & " - Retry"
 			txtError.Visible = True
 			Beep()
 		ElseIf ACount = 0 Then 'no servers found
@@ -143,7 +143,7 @@ Partial Friend Class FirmwareUpdateForm
 
         Call Tdelay(2)
 
-        If FindCnt >= 10 Then
+        If FindCnt > 10 Then
             txtResults.Text = txtResults.Text + NewLine + "Unable to Find the UUT" + Str(FindCnt)
             ' Falls back to the address that the LAN reset gives. Relink accepts no other address.
             combSrvrs.Text = "192.168.0.254"
@@ -199,7 +199,7 @@ Partial Friend Class FirmwareUpdateForm
 
             Call Tdelay(2)
 
-            If FindCnt >= 7 Then
+            If FindCnt > 7 Then
                 txtResults.Text = txtResults.Text + NewLine + "Unable to Find the UUT" + Str(FindCnt)
                 combSrvrs.Text = "192.168.0.254"
                 txtResults.Text = txtResults.Text + NewLine + "Trying default address"
@@ -569,7 +569,7 @@ Partial Friend Class FirmwareUpdateForm
 		Dim start As Object
 		
 		start = Microsoft.VisualBasic.Timer
-        Do While Microsoft.VisualBasic.Timer < start + delaytime
+        Do While (Microsoft.VisualBasic.Timer - start + 86400) Mod 86400 < delaytime
         Loop
     End Sub
 
@@ -796,9 +796,11 @@ Partial Friend Class FirmwareUpdateForm
 
         CmdStr = "DIAG:REV " & newstr
         Call Tout(budlink, CmdStr)
+        If ErrorCode <> 0 Then Exit Sub
 
         CmdStr = "DIAG:SN " & SNstring
         Call Tout(budlink, CmdStr)
+        If ErrorCode <> 0 Then Exit Sub
 
         ErrorCode = VXI11lib.mac_address(1, macaddr)
 
@@ -1025,7 +1027,7 @@ Partial Friend Class FirmwareUpdateForm
         server = SPACE80S
         ACount = VXI11lib.findVXIserver(0, server)
         If ACount = -1 Then 'Find Server error if unsuccesful
-            txtError.Text = "Find Server Error" & Str(ErrorCode) & " - Retry"
+            txtError.Text = "Find Server Error" & Str(ACount) & " - Retry"
             txtError.Visible = True
             Beep()
         ElseIf ACount = 0 Then 'no servers found

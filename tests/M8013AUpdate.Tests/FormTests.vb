@@ -105,6 +105,15 @@ Public Class FormTests
         Directory.Delete(folder, True)
     End Sub
 
+    <Fact> Public Sub WriteRevisionStopsWhenTheUnitRefusesTheRevision()
+        Dim form As FirmwareUpdateForm = Linked({Unit(ShippedIdn).Replace("|1", "|0")}) 'unlocked at link
+        VXI11lib.Units(0).Current.Locked = True 'then locked at the unit
+        form.WriteRevision()
+        Assert.Equal("device Write Error 11 CmdStr$= DIAG:REV 01.15", form.txtError.Text)
+        Assert.Equal(1, form.UpdateState)
+        form.Dispose()
+    End Sub
+
     <Fact> Public Sub ExitRelocksTheUnitSavesAndDropsTheLinks()
         Dim form As FirmwareUpdateForm = Linked()
         Call VXI11lib.commit_config() 'the unit keeps the unlock, as a reboot during the update makes it
