@@ -278,7 +278,6 @@ Partial Friend Class FirmwareUpdateForm
         Dim Response As Object
         Dim VerDt As String
         Dim LinkDisplay As Object
-        Dim instName As Object
 
         txtError.Visible = False 'startup error box
         txtSvrResp.Text = "" 'initial device response box
@@ -936,7 +935,6 @@ Partial Friend Class FirmwareUpdateForm
 		Dim linkServer As String
         Dim inst As String
         Dim LinkDisplay As Object
-        Dim instName As Object
 
 		txtError.Visible = False 'device response box clear
 		txtSvrResp.Text = ""
@@ -954,13 +952,10 @@ Partial Friend Class FirmwareUpdateForm
 
         ' Pauses after the links are destroyed and again after the disconnect, before a new link
         ' is made.
-        Dim Timeval As Object
-        Timeval = 0.5
-        Call Tdelay(Timeval)
+        Call Tdelay(0.5)
 
 		Call VXI11lib.disconnectEth488()
-		Timeval = 0.5
-		Call Tdelay(Timeval)
+		Call Tdelay(0.5)
 		
 		linkServer = combSrvrs.Text
 
