@@ -8,7 +8,7 @@ Partial Friend Class FirmwareUpdateForm
 	Dim CmdStr As String
 	Const winPictureBox As Int32 = 2016002
 	Const winCommandButton As Int32 = 2007557
-	Dim SPACE80S As String
+	Dim SPACE100S As String
 	Public Linknum As Integer
 	Public LinknumI As Integer
 
@@ -48,7 +48,7 @@ Partial Friend Class FirmwareUpdateForm
 		txtResults.Refresh()
 		
 		' The search writes the server name into this string, so it is preset to 100 spaces.
-		server = SPACE80S
+		server = SPACE100S
         ' The index-0 call returns the server count and the first name. Each later index fetches
         ' the next name into the same buffer.
         ACount = VXI11lib.findVXIserver(0, server)
@@ -553,10 +553,10 @@ Partial Friend Class FirmwareUpdateForm
 	Private Sub FirmwareUpdateForm_DoubleClick(ByVal eventSender As Object, ByVal eventArgs As System.EventArgs) Handles Me.DoubleClick
 		Dim helpint As Integer
 		Dim hwnd As Integer
-        Dim hwnd2 As Object
+        Dim helpCommand As Object
 		
 		hwnd = Handle.ToInt32
-		helpint = HtmlHelp(hwnd, "VXI-11_AUpdate_Help.chm", hwnd2, 0)
+		helpint = HtmlHelp(hwnd, "VXI-11_AUpdate_Help.chm", helpCommand, 0)
 	End Sub
 	
 	''' <summary>
@@ -612,11 +612,11 @@ Partial Friend Class FirmwareUpdateForm
 	
 	Private Sub cmdHelp_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdHelp.Click
 		Dim helpint As Integer
-		Dim hwnd2 As Object
+		Dim helpCommand As Object
 		Dim hwnd As Integer ' form id is integer
 		
 		hwnd = Handle.ToInt32
-		helpint = HtmlHelp(hwnd, "VXI-11_AUpdate_Help.chm", hwnd2, 0)
+		helpint = HtmlHelp(hwnd, "VXI-11_AUpdate_Help.chm", helpCommand, 0)
 	End Sub
 	
 	Private Sub FirmwareUpdateForm_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Me.Load
@@ -644,7 +644,7 @@ Partial Friend Class FirmwareUpdateForm
         lblLinkErr.Visible = False
 
 		' Shared fixed-length buffer used for server names and replies.
-		SPACE80S = Space(100)
+		SPACE100S = Space(100)
 		NewLine = vbCrLf
 		' Str(CDbl("8013")) gives " 8013" with a leading space.
 		txtModel.Text = "Firmware Update for Contoso Model " & Str(CDbl("8013"))
@@ -681,13 +681,13 @@ Partial Friend Class FirmwareUpdateForm
     ''' trimmed and cut at its first LF. Callers must check ErrorCode before they use Instring,
     ''' because a failed read leaves Instring as the space buffer.
     ''' </summary>
-    Private Sub Tout(ByRef udlink As Integer, ByRef Outstring As String)
+    Private Sub Tout(ByRef link As Integer, ByRef Outstring As String)
         Dim sendStr As String
 
         txtError.Visible = False 'startup error box
 
         sendStr = Outstring & Chr(10)
-        ErrorCode = VXI11lib.device_write(udlink, 8, sendStr)
+        ErrorCode = VXI11lib.device_write(link, 8, sendStr)
         If ErrorCode <> 0 Then
             txtError.Text = "device Write Error" & Str(ErrorCode) & " CmdStr$= " & Outstring
             txtError.Visible = True
@@ -702,10 +702,10 @@ Partial Friend Class FirmwareUpdateForm
                 waitms = 10
                 ' The read fills this string, so it is preset to 100 spaces. lenval passes that
                 ' length as the room available.
-                Instring = SPACE80S
+                Instring = SPACE100S
                 Dim lenval As Integer
                 lenval = Len(Instring)
-                ErrorCode = VXI11lib.device_read(udlink, 128, Instring, lenval, Str(waitms))
+                ErrorCode = VXI11lib.device_read(link, 128, Instring, lenval, Str(waitms))
                 If ErrorCode <> 0 Then
                     txtError.Text = "Device Read Error" & Str(ErrorCode) & " CmdStr$= " & Outstring
                     txtError.Visible = True
@@ -1019,7 +1019,7 @@ Partial Friend Class FirmwareUpdateForm
         combSrvrs.Text = ""
         combSrvrs.Items.Clear()
 
-        server = SPACE80S
+        server = SPACE100S
         ACount = VXI11lib.findVXIserver(0, server)
         If ACount = -1 Then 'Find Server error if unsuccesful
             txtError.Text = "Find Server Error" & Str(ACount) & " - Retry"
