@@ -366,7 +366,7 @@ Partial Friend Class FirmwareUpdateForm
                         Call Tout(budlink, CmdStr)
                         Lockstate = Val(Instring)
                         If Lockstate = 1 Then
-                            CmdStr = ("CAL:LOCK 0")
+                            CmdStr = "CAL:LOCK 0"
                             Call Tout(budlink, CmdStr)
                         End If
                     Else
@@ -468,14 +468,14 @@ Partial Friend Class FirmwareUpdateForm
                         NR1str = Val("180618") 'current firmware revision date
 
                         If NR1str > NR1 Then 'Update Firmware Do it
-                            txtResults.Text = "Current firmware dated " & Str((NR1)) & " needs updating."
-                            txtResults.Text = txtResults.Text + NewLine + "New firmware revision date is " + ("180618") + "."
+                            txtResults.Text = "Current firmware dated " & Str(NR1) & " needs updating."
+                            txtResults.Text = txtResults.Text + NewLine + "New firmware revision date is " + "180618" + "."
                             txtResults.Text = txtResults.Text + NewLine + "Please verify that this is the correct unit to be updated."
                             txtResults.Text = txtResults.Text + NewLine + "Next press the Program Flash Button to update this unit."
 
                             cmdLdFlash.Enabled = True
                         ElseIf NR1str = NR1 Then
-                            txtResults.Text = "Current firmware dated " & Str((NR1)) & " is the same as the new revision date."
+                            txtResults.Text = "Current firmware dated " & Str(NR1) & " is the same as the new revision date."
                             txtResults.Text = txtResults.Text + NewLine + "The current firmware does not need updating."
                             txtResults.Text = txtResults.Text + NewLine + "Press Exit to end this program."
 
@@ -489,7 +489,7 @@ Partial Friend Class FirmwareUpdateForm
 
                     Else
                         Beep()
-                        txtResults.Text = "Alert!  Linked server is not an" & Str(CDbl("8013"))
+                        txtResults.Text = "Alert!  Linked server is not an" & Str(8013)
                         txtResults.Text = txtResults.Text + NewLine + "Relink to another server or Exit this program."
                         Beep()
                     End If 'Ends model number selection
@@ -646,8 +646,8 @@ Partial Friend Class FirmwareUpdateForm
 		' Shared fixed-length buffer used for server names and replies.
 		SPACE100S = Space(100)
 		NewLine = vbCrLf
-		' Str(CDbl("8013")) gives " 8013" with a leading space.
-		txtModel.Text = "Firmware Update for Contoso Model " & Str(CDbl("8013"))
+		' Str(8013) gives " 8013" with a leading space.
+		txtModel.Text = "Firmware Update for Contoso Model " & Str(8013)
         txtRev.Text = revision
 
 		txtError.Text = "" 'blank the error window
